@@ -1,10 +1,10 @@
 Imports System.Threading
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib
-Imports IXVINOR_CrystalInterface
-Imports IXVINOR_CrystalInterface.ICrystalDefinition
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_CrystalInterface
+Imports MG2S_CrystalInterface.ICrystalDefinition
 
 ''' <summary>
 ''' One print job: print() fills a new instance per selected row and runs PrintOrigine on its own
@@ -22,6 +22,25 @@ Public Class ClsOrigine
     Dim Specimen As String = Nothing
 
     Dim trd As System.Threading.Thread
+
+    ''' <summary>
+    ''' Opens a selection form listing the delivery's batch lines, none selected.
+    ''' </summary>
+    Public Shared Sub Load(ByVal pDocNum As String)
+        Try
+            Dim myXML As New System.Xml.XmlDocument
+            Dim FormUID As String = "frmPrOrig" & IXVINOR_Origine_Count.ToString
+            IXVINOR_Origine_Count += 1
+            myXML.Load(ImpressionAnalyse.AppPath & "frmPrOrig.srf")
+            myXML.SelectSingleNode("/Application/forms/action/form/@uid").Value = FormUID
+            ImpressionAnalyse.SBOapp.LoadBatchActions(myXML.InnerXml)
+            Dim zeGrid As SAPbouiCOM.Grid = ImpressionAnalyse.SBOforms.Item(FormUID).Items.Item("ZeGrid").Specific
+            zeGrid.DataTable.ExecuteQuery("SELECT 'N' as 'Sélectionner', T0.DocNum, T1.BaseLinNum as 'LineNum', T1.BatchNum as 'N° Lot', T1.ItemCode as 'Article' " &
+                                          "FROM ODLN T0 INNER JOIN IBT1_Link T1 ON T1.BaseType=15 AND T1.BaseEntry=T0.DocEntry WHERE T0.DocNum=" & CInt(pDocNum).ToString)
+        Catch ex As Exception
+            ImpressionAnalyse.SBOapp.SetStatusBarMessage("ClsOrigine.Load : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Acts only on after-action events: saves the form settings when it closes, and on "bPrint"
@@ -76,7 +95,7 @@ Public Class ClsOrigine
         Try
             MG2SCA = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             MG2SSQL = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            MG2SCA.DoQuery("Select U_StdReport, U_Caract from [@IXVINOR_NORNENIA_IMPRTYPE] where U_TYPE='ORI'")
+            MG2SCA.DoQuery("Select U_StdReport, U_Caract from [@MG2S_BBA_IMPRTYPE] where U_TYPE='ORI'")
             While Not MG2SCA.EoF
                 ' Starting with "1=0" lets every group be appended with " Or" and match nothing on
                 ' its own.

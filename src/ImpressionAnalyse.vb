@@ -158,8 +158,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer la table MG2S_BBA_IMPRTYPE : " & SBOcomp.GetLastErrorDescription)
             Else
-                ' Each metadata object is released before the next one is created.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDBUT)
                 NeedAutoRefresh = True
             End If
 
@@ -177,7 +175,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'Caract' pour la table 'MG2S_BBA_IMPRTYPE' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -202,7 +199,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'Type' pour la table 'MG2S_BBA_IMPRTYPE' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -221,7 +217,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'StdReport' pour la table 'MG2S_BBA_IMPRTYPE' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -239,7 +234,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'RDRReport' pour la table 'MG2S_BBA_IMPRTYPE' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -257,7 +251,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'DLNReport' pour la table 'MG2S_BBA_IMPRTYPE' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -276,7 +269,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'UsePartReport' pour la table 'MG2S_BBA_IMPRTYPE' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -293,7 +285,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer la table MG2S_BBA_IMPRPART : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDBUT)
                 NeedAutoRefresh = True
             End If
 
@@ -313,7 +304,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'Type' pour la table 'MG2S_BBA_IMPRPART' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -331,7 +321,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'CardCode' pour la table 'MG2S_BBA_IMPRPART' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -349,7 +338,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'StdReport' pour la table 'MG2S_BBA_IMPRPART' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -367,7 +355,6 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'RDRReport' pour la table 'MG2S_BBA_IMPRPART' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
                 NeedAutoRefresh = True
             End If
         End If
@@ -385,7 +372,40 @@ Public Class ImpressionAnalyse
             If res <> 0 Then
                 Throw New System.Exception("Impossible de créer le champ 'DLNReport' pour la table 'MG2S_BBA_IMPRPART' : " & SBOcomp.GetLastErrorDescription)
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+                NeedAutoRefresh = True
+            End If
+        End If
+
+        'PARAMETRES
+        If Not SBOTools.UDTExists("MG2S_BBAPARAMS") Then
+            Dim oDBUT As SAPbobsCOM.UserTablesMD
+            Dim res As Integer
+            oDBUT = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+            oDBUT.TableName = "MG2S_BBAPARAMS"
+            oDBUT.TableDescription = "BBA : Paramètres"
+            oDBUT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+            res = oDBUT.Add()
+            If res <> 0 Then
+                Throw New System.Exception("Impossible de créer la table MG2S_BBAPARAMS : " & SBOcomp.GetLastErrorDescription)
+            Else
+                NeedAutoRefresh = True
+            End If
+
+        End If
+
+        If Not SBOTools.UDFExists("MG2S_BBAPARAMS", "NbCarItems") Then
+            Dim oUserField As SAPbobsCOM.UserFieldsMD
+            Dim res As Integer
+            oUserField = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            oUserField.TableName = "MG2S_BBAPARAMS"
+            oUserField.Name = "NbCarItems"
+            oUserField.Description = "Nombre de caractères par article"
+            ' Read by PrintCertificat as the report's NbCarItem parameter.
+            oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
+            res = oUserField.Add()
+            If res <> 0 Then
+                Throw New System.Exception("Impossible de créer le champ 'NbCarItems' pour la table 'MG2S_BBAPARAMS' : " & SBOcomp.GetLastErrorDescription)
+            Else
                 NeedAutoRefresh = True
             End If
         End If

@@ -3,8 +3,8 @@ Imports System.Windows.Forms
 
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib
 
 ''' <summary>
 ''' Adds the "Imprimer CA" button to the batch detail form and handles its click.
@@ -86,22 +86,22 @@ Module frmDetailLot
                 " case when isnull(cast(T1.U_StdReport AS varchar(8000)),'' )='' then 'STD' else 'SPE' end As Def, " & vbCrLf & _
                 "'STD' as 'Type',   " & vbCrLf & _
                 "CASE when isnull(cast(T1.U_StdReport AS varchar(8000)),'' )<>'' then isnull(cast(T1.U_StdReport AS varchar(8000)),'' ) else isnull(cast(T0.U_StdReport AS varchar(8000)),'' ) end as 'RPT' " & vbCrLf & _
-                "FROM [@IXVINOR_NORNENIA_IMPRTYPE]  T0  " & vbCrLf & _
-                "Left JOIN [@IXVINOR_NORNENIA_IMPRPART]  T1 ON T0.U_UsePartReport='Y'and T0.NAME = T1.U_Type and T1.U_CardCode='@CardCode' " & vbCrLf & _
+                "FROM [@MG2S_BBA_IMPRTYPE]  T0  " & vbCrLf & _
+                "Left JOIN [@MG2S_BBA_IMPRPART]  T1 ON T0.U_UsePartReport='Y'and T0.NAME = T1.U_Type and T1.U_CardCode='@CardCode' " & vbCrLf & _
                 "Where T0.U_Type='ANA' " & vbCrLf & _
                 "union all " & vbCrLf & _
                 "SELECT T0.U_UsePartReport 'UsePart',T0.Name as impression,T0.U_Caract,  case when isnull(cast(T1.U_RDRReport AS varchar(8000)),'' )='' then 'STD' else 'SPE' end As Définition, " & vbCrLf & _
                 "'RDR' as Rapport,   " & vbCrLf & _
                 "CASE when isnull(cast(T1.U_RDRReport AS varchar(8000)),'' )<>'' then isnull(cast(T1.U_RDRReport AS varchar(8000)),'' ) else isnull(cast(T0.U_RDRReport AS varchar(8000)),'' ) end as 'Modèle RPT' " & vbCrLf & _
-                "FROM [@IXVINOR_NORNENIA_IMPRTYPE]  T0  " & vbCrLf & _
-                "Left JOIN [@IXVINOR_NORNENIA_IMPRPART]  T1 ON T0.U_UsePartReport='Y'and T0.NAME = T1.U_Type and T1.U_CardCode='@CardCode' " & vbCrLf & _
+                "FROM [@MG2S_BBA_IMPRTYPE]  T0  " & vbCrLf & _
+                "Left JOIN [@MG2S_BBA_IMPRPART]  T1 ON T0.U_UsePartReport='Y'and T0.NAME = T1.U_Type and T1.U_CardCode='@CardCode' " & vbCrLf & _
                 "Where T0.U_Type='ANA' and CASE when isnull(cast(T1.U_RDRReport AS varchar(8000)),'' )<>'' then isnull(cast(T1.U_RDRReport AS varchar(8000)),'' ) else isnull(cast(T0.U_RDRReport AS varchar(8000)),'' ) end <>'' " & vbCrLf & _
                 "union all " & vbCrLf & _
                 "SELECT T0.U_UsePartReport 'UsePart',T0.Name as impression,T0.U_Caract,  case when isnull(cast(T1.U_DLNReport AS varchar(8000)),'' )='' then 'STD' else 'SPE' end As Définition, " & vbCrLf & _
                 "'DLN' as Rapport,   " & vbCrLf & _
                 "CASE when isnull(cast(T1.U_DLNReport AS varchar(8000)),'' )<>'' then isnull(cast(T1.U_DLNReport AS varchar(8000)),'' ) else isnull(cast(T0.U_DLNReport AS varchar(8000)),'' ) end as 'Modèle RPT' " & vbCrLf & _
-                "FROM [@IXVINOR_NORNENIA_IMPRTYPE]  T0  " & vbCrLf & _
-                "Left JOIN [@IXVINOR_NORNENIA_IMPRPART]  T1 ON T0.U_UsePartReport='Y'and  T0.NAME = T1.U_Type and T1.U_CardCode='@CardCode' " & vbCrLf & _
+                "FROM [@MG2S_BBA_IMPRTYPE]  T0  " & vbCrLf & _
+                "Left JOIN [@MG2S_BBA_IMPRPART]  T1 ON T0.U_UsePartReport='Y'and  T0.NAME = T1.U_Type and T1.U_CardCode='@CardCode' " & vbCrLf & _
                 "Where T0.U_Type='ANA' and CASE when isnull(cast(T1.U_DLNReport AS varchar(8000)),'' )<>'' then isnull(cast(T1.U_DLNReport AS varchar(8000)),'' ) else isnull(cast(T0.U_DLNReport AS varchar(8000)),'' ) end  <>''").Replace("@CardCode", "") & ")V where Type='STD' and UsePart='Y'")
 
 

@@ -44,7 +44,7 @@ Module frmDocument
         Dim oRset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         ' Only the first row is read, so the origin button appears only when that row is ORI. With
         ' no type other than ANA, no button is added.
-        oRset.DoQuery("Select Distinct U_Type from [@IXVINOR_NORNENIA_IMPRTYPE] where U_Type<>'ANA'")
+        oRset.DoQuery("Select Distinct U_Type from [@MG2S_BBA_IMPRTYPE] where U_Type<>'ANA'")
         If Not oRset.EoF Then
             ' The origin button is only added on form type "140".
             If SBOforms.Item(pFormUID).TypeEx = "140" Then
@@ -95,7 +95,7 @@ Module frmDocument
         Dim oRset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         ' Repeats the checks from Document_Load, so a click does nothing unless those conditions
         ' still hold.
-        oRset.DoQuery("Select Distinct U_Type from [@IXVINOR_NORNENIA_IMPRTYPE] where U_Type<>'ANA'")
+        oRset.DoQuery("Select Distinct U_Type from [@MG2S_BBA_IMPRTYPE] where U_Type<>'ANA'")
         If Not oRset.EoF Then
             If SBOforms.Item(pFormUID).TypeEx = "140" Then
                 Dim sType As String = oRset.Fields.Item(0).Value.ToString()

@@ -1,4 +1,4 @@
-Imports IXVINOR_ClassLib
+Imports MG2S_ClassLib
 Imports SAPbobsCOM
 Imports System.Xml
 Imports SAPbouiCOM
@@ -175,7 +175,7 @@ Partial Public Class frmParamImprType
                             SBOapp.SetStatusBarMessage("Les champs 'Caractéristiques', 'Type de certificat' et 'Rapport standard' sont obligatoires", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                             Return False
                         End If
-                        Command = Command & vbCrLf & "Insert into [@IXVINOR_NORNENIA_IMPRTYPE] (Code,Name , U_Caract , U_Type , U_StdReport, U_RDRReport , U_DLNReport, U_UsePartReport) " &
+                        Command = Command & vbCrLf & "Insert into [@MG2S_BBA_IMPRTYPE] (Code,Name , U_Caract , U_Type , U_StdReport, U_RDRReport , U_DLNReport, U_UsePartReport) " &
                             "Values ( '" & i.ToString & "','" & StrClean(myGrid.DataTable.GetValue("Impression", i)) & "','" & StrClean(myGrid.DataTable.GetValue("Caractéristiques", i)) & "','" &
                             StrClean(myGrid.DataTable.GetValue("Type de certificat", i)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport standard", i)) & "','" &
                             StrClean(myGrid.DataTable.GetValue("Rapport commande", i)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport livraison", i)) & "','" &
@@ -186,7 +186,7 @@ Partial Public Class frmParamImprType
                 If Command <> "" Then
                     oRs = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
                     ' Every print type row is deleted and then the whole set is inserted again.
-                    oRs.DoQuery("delete from [@IXVINOR_NORNENIA_IMPRTYPE] ")
+                    oRs.DoQuery("delete from [@MG2S_BBA_IMPRTYPE] ")
                     oRs.DoQuery(Command)
                     SBOapp.SetStatusBarMessage("Sauvegarde des paramètres effectuée", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     SaveParams = True
@@ -213,7 +213,7 @@ Partial Public Class frmParamImprType
                         End If
                         ' Code and Name are the last 8 characters of the card code followed by the
                         ' row index; "C0001234" with row 3 gives "00012343".
-                        CommandPart = CommandPart & vbCrLf & "Insert into [@IXVINOR_NORNENIA_IMPRPART] (Code,Name , U_Type ,U_CardCode,  U_StdReport, U_RDRReport , U_DLNReport) " &
+                        CommandPart = CommandPart & vbCrLf & "Insert into [@MG2S_BBA_IMPRPART] (Code,Name , U_Type ,U_CardCode,  U_StdReport, U_RDRReport , U_DLNReport) " &
                             "Values ( '" & StrClean(Right(cardCode & j.ToString, 8)) & "','" & StrClean(Right(CardCode & j.ToString, 8)) & "','" & StrClean(myGrid.DataTable.GetValue("Impression", j)) & "','" & StrClean(CardCode) & "','" &
                             StrClean(myGrid.DataTable.GetValue("Rapport standard", j)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport commande", j)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport livraison", j)) & "')"
                         ht.Add(myGrid.DataTable.GetValue("Impression", j), myGrid.DataTable.GetValue("Impression", j))
@@ -222,7 +222,7 @@ Partial Public Class frmParamImprType
                 If CommandPart <> "" Then
                     oRs2 = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
                     ' Only this partner's rows are replaced; other partners keep theirs.
-                    oRs2.DoQuery("delete from [@IXVINOR_NORNENIA_IMPRPART] where U_CardCode='" & StrClean(CardCode) & "'")
+                    oRs2.DoQuery("delete from [@MG2S_BBA_IMPRPART] where U_CardCode='" & StrClean(CardCode) & "'")
                     oRs2.DoQuery(CommandPart)
                     SBOapp.SetStatusBarMessage("Sauvegarde des paramètres effectuée", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     SaveParams = True
@@ -287,7 +287,7 @@ Module FrmPartenaires
             Dim oRs As SAPbobsCOM.Recordset
             oRs = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
             ' The button is added only when at least one print type allows partner templates.
-            oRs.DoQuery("Select 1 from [@IXVINOR_NORNENIA_IMPRTYPE] where U_UsePartReport='Y'")
+            oRs.DoQuery("Select 1 from [@MG2S_BBA_IMPRTYPE] where U_UsePartReport='Y'")
             If oRs.EoF Then Exit Sub
 
             Dim myItemSource As Items

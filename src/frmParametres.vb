@@ -1,4 +1,4 @@
-Imports IXVINOR_ClassLib
+Imports MG2S_ClassLib
 Imports prjImpressionAnalyses.ImpressionAnalyse
 Module frmParametres
 
@@ -175,7 +175,7 @@ Module frmParametres
 
 
             ' -- Vérification si enregistrement déjà présent
-            mtable = SBOcomp.UserTables.Item("IXVINOR_PARAMIMP")
+            mtable = SBOcomp.UserTables.Item("MG2S_PARAMIMP")
             ' AndAlso binds tighter than OrElse, so this reads (record "1" exists AndAlso Remove
             ' fails) OrElse record "1" is missing. After a successful Remove, the second GetByKey
             ' finds nothing, so the save removes the record and adds it again.
@@ -217,6 +217,13 @@ Module frmParametres
         Catch ex As Exception
             SBOapp.SetStatusBarMessage("SaveParams : Echec (" & ex.Message & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opens the print type settings.
+    ''' </summary>
+    Private Sub ToSetParam()
+        frmParamImprType.Load()
     End Sub
 
     Private Sub UpdateEnabled(ByVal pformUID As String)
