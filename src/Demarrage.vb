@@ -22,7 +22,7 @@ Module Demarrage
         AddHandler SBOapp.MenuEvent, AddressOf addOn.MenuEvents
         AddHandler SBOapp.FormDataEvent, AddressOf addOn.FormDataEvents
         AddHandler SBOapp.AppEvent, Sub(pEventType As SAPbouiCOM.BoAppEventTypes)
-                                        If pEventType = SAPbouiCOM.BoAppEventTypes.aet_ShutDown Then System.Windows.Forms.Application.Exit()
+                                        If pEventType = SAPbouiCOM.BoAppEventTypes.aet_ShutDown Then End
                                     End Sub
         System.Windows.Forms.Application.Run()
     End Sub

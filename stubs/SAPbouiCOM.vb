@@ -109,9 +109,12 @@ Namespace SAPbouiCOM
             Company = New ClientCompany(New SAPbobsCOM.Company(connectionString))
             Forms = New Forms(Me)
             Invoker.CreateControl()
-            Dim console As New Thread(AddressOf ReadCommands)
-            console.IsBackground = True
-            console.Start()
+            ' The user types and reads UTF-8, whatever the machine's locale.
+            Console.InputEncoding = New Text.UTF8Encoding(False)
+            Console.OutputEncoding = New Text.UTF8Encoding(False)
+            Dim reader As New Thread(AddressOf ReadCommands)
+            reader.IsBackground = True
+            reader.Start()
         End Sub
 
         ''' <summary>Set to True after tables or fields were added, it closes every open form.</summary>
@@ -211,8 +214,10 @@ Namespace SAPbouiCOM
                         RaiseEvent MenuEvent(New SAPbouiCOM.MenuEvent With {.MenuUID = a(1), .BeforeAction = True}, bubble)
                         If bubble Then RaiseEvent MenuEvent(New SAPbouiCOM.MenuEvent With {.MenuUID = a(1)}, bubble)
                     Case "open"
+                        Dim srf As IO.Stream = GetType(Application).Assembly.GetManifestResourceStream(a(1) & ".srf")
+                        If srf Is Nothing Then Throw New ArgumentException("Unknown form type " & a(1))
                         Dim doc As New XmlDocument
-                        doc.Load(GetType(Application).Assembly.GetManifestResourceStream(a(1) & ".srf"))
+                        doc.Load(srf)
                         FormCount += 1
                         Dim uid As String = "F_" & FormCount.ToString
                         doc.SelectSingleNode("/Application/forms/action/form/@uid").Value = uid
