@@ -53,7 +53,7 @@ Partial Public Class frmParamImprType
                     searchThread.Start()
                 End If
             Case BoEventTypes.et_VALIDATE
-                If pEvent.ItemUID = "tCardCode" Then
+                If pEvent.ItemUID = "tCardCode" AndAlso pEvent.ItemChanged Then
                     myForm.Items.Item("bPrint").Enabled = cardCode <> ""
                     myForm.Items.Item("bUpdatePar").Enabled = cardCode <> ""
                 End If

@@ -22,7 +22,6 @@ Namespace SAPbobsCOM
     End Enum
 
     Public Enum BoFldSubTypes
-        st_None
         st_Link
     End Enum
 

@@ -140,8 +140,8 @@ Namespace SAPbouiCOM
             For i = 0 To buttons.Length - 1
                 Console.WriteLine("  " & (i + 1).ToString & ": " & buttons(i))
             Next
-            Dim answer As Integer
             If buttons.Length < 2 Then Return 1
+            Dim answer As Integer
             Return If(Integer.TryParse(Console.ReadLine(), answer), answer, defaultButton)
         End Function
 
@@ -366,7 +366,7 @@ Namespace SAPbouiCOM
 
     Public Class DataSources
         Public ReadOnly UserDataSources As New Dictionary(Of String, UserDataSource)
-        Public ReadOnly DataTables As New Dictionary(Of String, DataTable)
+        Friend ReadOnly DataTables As New Dictionary(Of String, DataTable)
     End Class
 
     Public Class UserDataSource
