@@ -1,4 +1,4 @@
--- The host's own tables that the add-on reads, with only the columns read.
+-- Part of the stand-in for the client's database: the host's own tables that the add-on reads, with only the columns read.
 CREATE TABLE OITM (ItemCode TEXT PRIMARY KEY, ItemName TEXT,
   QryGroup1 TEXT DEFAULT 'N',
   QryGroup2 TEXT DEFAULT 'N',
