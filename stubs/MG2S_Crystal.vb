@@ -59,6 +59,8 @@ Namespace MG2S_CrystalTools
     Friend Class Report
         Implements ICrystalDefinition.ICrystalReport
 
+        ' A parameter is written {?Name} in the query.
+        Private Shared ReadOnly Parameter As New Regex("\{\?(\w+)\}")
         Private ReadOnly File As String
         Private ReadOnly Query As String
         Private ReadOnly Values As New Dictionary(Of String, Object)
@@ -69,7 +71,7 @@ Namespace MG2S_CrystalTools
         Friend Sub New(ByVal pFile As String, ByVal pQuery As String)
             File = pFile
             Query = pQuery
-            For Each m As Match In Regex.Matches(Query, "\{\?(\w+)\}")
+            For Each m As Match In Parameter.Matches(Query)
                 Values(m.Groups(1).Value) = Nothing
             Next
         End Sub
@@ -99,7 +101,7 @@ Namespace MG2S_CrystalTools
 
         Private Function Rows() As SAPbobsCOM.Rows
             Try
-                Return SAPbobsCOM.Company.Execute(Database, Regex.Replace(Query, "\{\?(\w+)\}", "@$1"), Values)
+                Return SAPbobsCOM.Company.Execute(Database, Parameter.Replace(Query, "@$1"), Values)
             Catch
                 Done = True
                 Throw
