@@ -24,9 +24,10 @@ Public Class ClsOrigine
     Dim trd As System.Threading.Thread
 
     ''' <summary>
-    ''' Opens a selection form listing the delivery's batch lines, none selected.
+    ''' Opens a selection form listing the batch lines of the delivery with that number in that
+    ''' series, none selected.
     ''' </summary>
-    Public Shared Sub Load(ByVal pDocNum As String)
+    Public Shared Sub Load(ByVal pDocNum As String, ByVal pSeries As Integer)
         Try
             Dim myXML As New System.Xml.XmlDocument
             Dim FormUID As String = "frmPrOrig" & IXVINOR_Origine_Count.ToString
@@ -36,7 +37,7 @@ Public Class ClsOrigine
             ImpressionAnalyse.SBOapp.LoadBatchActions(myXML.InnerXml)
             Dim zeGrid As SAPbouiCOM.Grid = ImpressionAnalyse.SBOforms.Item(FormUID).Items.Item("ZeGrid").Specific
             zeGrid.DataTable.ExecuteQuery("SELECT 'N' as 'Sélectionner', T0.DocNum, T1.BaseLinNum as 'LineNum', T1.BatchNum as 'N° Lot', T1.ItemCode as 'Article' " &
-                                          "FROM ODLN T0 INNER JOIN IBT1_Link T1 ON T1.BaseType=15 AND T1.BaseEntry=T0.DocEntry WHERE T0.DocNum=" & CInt(pDocNum).ToString)
+                                          "FROM ODLN T0 INNER JOIN IBT1_Link T1 ON T1.BaseType=15 AND T1.BaseEntry=T0.DocEntry WHERE T0.DocNum=" & CInt(pDocNum).ToString & " AND T0.Series=" & pSeries.ToString)
         Catch ex As Exception
             ImpressionAnalyse.SBOapp.SetStatusBarMessage("ClsOrigine.Load : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try

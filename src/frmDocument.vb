@@ -42,9 +42,8 @@ Module frmDocument
         oButton.Caption = "Imprimer CA"
 
         Dim oRset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        ' Only the first row is read, so the origin button appears only when that row is ORI. With
-        ' no type other than ANA, no button is added.
-        oRset.DoQuery("Select Distinct U_Type from [@MG2S_BBA_IMPRTYPE] where U_Type<>'ANA'")
+        ' The origin button appears only when an ORI type is defined.
+        oRset.DoQuery("Select Distinct U_Type from [@MG2S_BBA_IMPRTYPE] where U_Type='ORI'")
         If Not oRset.EoF Then
             ' The origin button is only added on form type "140".
             If SBOforms.Item(pFormUID).TypeEx = "140" Then
@@ -71,13 +70,13 @@ Module frmDocument
         Dim DocEntry As Integer
         Dim Type As Integer
         Dim oRset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        ' Type "139" reads ORDR and "140" reads ODLN. The ObjType found is passed to the print
-        ' routine.
+        ' Type "139" reads ORDR and "140" reads ODLN, in the form's series. The ObjType found is
+        ' passed to the print routine.
         Select Case SBOforms.Item(pFormUID).TypeEx
             Case "139"
-                oRset.DoQuery("SELECT ObjType, DocEntry,CardCode FROM ORDR WHERE DocNum=" & GetDocNum(pFormUID))
+                oRset.DoQuery("SELECT ObjType, DocEntry,CardCode FROM ORDR WHERE DocNum=" & GetDocNum(pFormUID) & " AND Series=" & GetSeries(pFormUID))
             Case "140"
-                oRset.DoQuery("SELECT ObjType, DocEntry,CardCode FROM ODLN WHERE DocNum=" & GetDocNum(pFormUID))
+                oRset.DoQuery("SELECT ObjType, DocEntry,CardCode FROM ODLN WHERE DocNum=" & GetDocNum(pFormUID) & " AND Series=" & GetSeries(pFormUID))
         End Select
         If Not oRset.EoF Then
             DocEntry = oRset.Fields.Item("DocEntry").Value
@@ -91,17 +90,25 @@ Module frmDocument
         Integer.TryParse(SBOforms.Item(pFormUID).Items.Item("8").Specific.Value.ToString, iDocNum)
         Return iDocNum
     End Function
+    ''' <summary>
+    ''' The series chosen in combo "88": each series numbers its documents from its own counter.
+    ''' </summary>
+    Private Function GetSeries(ByVal pFormUID As String) As Integer
+        Dim iSeries As Integer
+        Integer.TryParse(SBOforms.Item(pFormUID).Items.Item("88").Specific.Value.ToString, iSeries)
+        Return iSeries
+    End Function
     Public Sub Document_IXVINOR_ImpO_Click(ByVal pFormUID As String)
         Dim oRset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         ' Repeats the checks from Document_Load, so a click does nothing unless those conditions
         ' still hold.
-        oRset.DoQuery("Select Distinct U_Type from [@MG2S_BBA_IMPRTYPE] where U_Type<>'ANA'")
+        oRset.DoQuery("Select Distinct U_Type from [@MG2S_BBA_IMPRTYPE] where U_Type='ORI'")
         If Not oRset.EoF Then
             If SBOforms.Item(pFormUID).TypeEx = "140" Then
                 Dim sType As String = oRset.Fields.Item(0).Value.ToString()
                 If sType = "ORI" Then
                     ' Passes field "8" as raw text, not the number parsed by GetDocNum.
-                    ClsOrigine.Load(SBOforms.Item(pFormUID).Items.Item("8").Specific.Value.ToString)
+                    ClsOrigine.Load(SBOforms.Item(pFormUID).Items.Item("8").Specific.Value.ToString, GetSeries(pFormUID))
                 End If
             End If
         End If

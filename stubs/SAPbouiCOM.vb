@@ -412,7 +412,7 @@ Namespace SAPbouiCOM
             End Select
         End Sub
 
-        ''' <summary>An item of the form's XML: position, panes, caption, binding, data table.</summary>
+        ''' <summary>An item of the form's XML: position, panes, caption, value, binding, data table.</summary>
         Friend Sub New(ByVal f As Form, ByVal x As XmlElement)
             Me.New(x.GetAttribute("uid"), CInt(x.GetAttribute("type")))
             Left = Val(x.GetAttribute("left"))
@@ -426,6 +426,7 @@ Namespace SAPbouiCOM
             Dim spec As XmlElement = x.SelectSingleNode("specific")
             If spec Is Nothing Then Exit Sub
             If spec.HasAttribute("caption") Then Specific.Caption = spec.GetAttribute("caption")
+            If spec.HasAttribute("value") Then Specific.Value = spec.GetAttribute("value")
             Dim bind As XmlElement = spec.SelectSingleNode("databind")
             If bind IsNot Nothing Then CType(Specific, EditText).Source = f.DataSources.UserDataSources(bind.GetAttribute("alias"))
             If spec.HasAttribute("DataTable") Then Specific.DataTable = f.DataSources.DataTables(spec.GetAttribute("DataTable"))

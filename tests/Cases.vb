@@ -86,10 +86,10 @@ Module Cases
         Dim rdr As String = Report(query), dln As String = Report(query), c1rdr As String = Report(query), std2 As String = Report(query)
         Dim out As String = Run(NewCompany("('0', 'Rouge', '3', 'ANA', 'std.rpt', '" & rdr & "', '" & dln & "', 'Y')", "('1', 'Blanc', '5', 'ANA', '" & std2 & "', '', '', 'N')"),
             "sql insert into [@MG2S_BBA_IMPRPART] values ('C10', 'C10', 'Rouge', 'C1', 'c1.rpt', '" & c1rdr & "', '')",
-            "sql insert into ORDR (DocEntry, DocNum, CardCode) values (1, 100, 'C1'), (2, 101, 'C2')",
+            "sql insert into ORDR (DocEntry, DocNum, Series, CardCode) values (1, 100, 1, 'C1'), (2, 100, 2, 'C2')",
             "sql insert into ODLN (DocEntry, DocNum, CardCode) values (5, 200, 'C1'), (6, 201, 'C1')",
             "sql insert into IBT1_Link values ('A1', 'L1', 17, 1, 0, 2, 5), ('A1', 'L1', 17, 2, 0, 2, 5), ('A2', 'L2', 15, 5, 0, 1, 3), ('A1', 'L3', 15, 5, 1, 1, 2)",
-            "open 139", "set F_1 8 100", "click F_1 IXVINOR_ImpCA", "set F_1 8 101", "click F_1 IXVINOR_ImpCA",
+            "open 139", "set F_1 8 100", "click F_1 IXVINOR_ImpCA", "set F_1 88 2", "click F_1 IXVINOR_ImpCA",
             "open 140", "set F_2 8 201", "click F_2 IXVINOR_ImpCA", "set F_2 8 200", "click F_2 IXVINOR_ImpCA")
         Expect(out, "[preview] " & c1rdr & vbLf & "  DocEntry = 1" & vbLf & "  ItemCode = A1" & vbLf & "  | 1 | Vin rouge",
                "[preview] " & rdr & vbLf & "  DocEntry = 2" & vbLf, "[status] Le document ne contient pas de lot",
@@ -98,13 +98,14 @@ Module Cases
 
     Public Sub OriginCertificateOfTheSelectedLines()
         Dim ori As String = Report("select {?Specimen}, {?ItemCode}, {?DocNum}, {?LineNum}, {?LotNumber}")
-        Dim out As String = Run(NewCompany("('0', 'Analyse', '3', 'ANA', 'std.rpt', '', '', 'N')", "('1', 'Origine', '*', 'ORI', '" & ori & "', '', '', 'N')"),
-            "sql insert into ODLN (DocEntry, DocNum, CardCode) values (5, 200, 'C1')",
-            "sql insert into IBT1_Link values ('A2', 'L2', 15, 5, 0, 1, 3), ('A1', 'L3', 15, 5, 1, 1, 2)",
+        Dim out As String = Run(NewCompany("('0', 'Analyse', '3', 'ANA', 'std.rpt', '', '', 'N')", "('1', 'Autre', '5', 'AUT', 'std.rpt', '', '', 'N')",
+                                           "('2', 'Origine', '*', 'ORI', '" & ori & "', '', '', 'N')"),
+            "sql insert into ODLN (DocEntry, DocNum, Series, CardCode) values (5, 200, 1, 'C1'), (6, 200, 2, 'C2')",
+            "sql insert into IBT1_Link values ('A2', 'L2', 15, 5, 0, 1, 3), ('A1', 'L3', 15, 5, 1, 1, 2), ('A1', 'L9', 15, 6, 0, 1, 1)",
             "open 139", "show F_1", "open 140", "set F_2 8 200", "click F_2 IXVINOR_ImpO", "show frmPrOrig0",
             "cell frmPrOrig0 ZeGrid 1 Sélectionner Y", "set frmPrOrig0 cSpecimen Y", "click frmPrOrig0 bPrint", "forms")
         Refuse(out.Substring(0, out.IndexOf("F_2")), "Imprimer CO")
-        Refuse(out, "frmPrOrig0 |")
+        Refuse(out, "frmPrOrig0 |", "L9")
         Expect(out, "    # | Sélectionner | DocNum | LineNum | N° Lot | Article" & vbLf & "    0 | N | 200 | 0 | L2 | A2" & vbLf & "    1 | N | 200 | 1 | L3 | A1",
                "[preview] " & ori & vbLf & "  Specimen = Y" & vbLf & "  ItemCode = A1" & vbLf & "  DocNum = 200" & vbLf & "  LineNum = 1" & vbLf & "  LotNumber = L3" & vbLf & "  | Y | A1 | 200 | 1 | L3")
     End Sub
