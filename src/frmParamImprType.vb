@@ -156,6 +156,9 @@ Partial Public Class frmParamImprType
 
         Dim j As Integer
         Dim oRs2 As SAPbobsCOM.Recordset
+        Dim htCodes As System.Collections.Hashtable
+        Dim code As String
+        Dim k As Integer
 
         Try
 
@@ -199,6 +202,14 @@ Partial Public Class frmParamImprType
                 CommandPart = ""
                 cardCode = myForm.DataSources.UserDataSources.Item("CardCode").ValueEx
                 ht = New System.Collections.Hashtable
+                ' The codes of the other partners' rows, which the delete below keeps.
+                htCodes = New System.Collections.Hashtable
+                oRs2 = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
+                oRs2.DoQuery("select Code from [@MG2S_BBA_IMPRPART] where isnull(U_CardCode,'')<>'" & StrClean(cardCode) & "'")
+                While Not oRs2.EoF
+                    htCodes.Add(oRs2.Fields.Item(0).Value.ToString, Nothing)
+                    oRs2.MoveNext()
+                End While
                 For j = 0 To myGrid.DataTable.Rows.Count - 1
                     If myGrid.DataTable.GetValue("Impression", j) <> "" Then
 
@@ -212,9 +223,17 @@ Partial Public Class frmParamImprType
                             Return False
                         End If
                         ' Code and Name are the last 8 characters of the card code followed by the
-                        ' row index; "C0001234" with row 3 gives "00012343".
+                        ' row index; "C0001234" with row 3 gives "00012343". A code that another
+                        ' row holds gets a counter as well: "00123431", then "00123432"...
+                        code = Right(cardCode & j.ToString, 8)
+                        k = 0
+                        While htCodes.ContainsKey(code)
+                            k += 1
+                            code = Right(cardCode & j.ToString & k.ToString, 8)
+                        End While
+                        htCodes.Add(code, Nothing)
                         CommandPart = CommandPart & vbCrLf & "Insert into [@MG2S_BBA_IMPRPART] (Code,Name , U_Type ,U_CardCode,  U_StdReport, U_RDRReport , U_DLNReport) " &
-                            "Values ( '" & StrClean(Right(cardCode & j.ToString, 8)) & "','" & StrClean(Right(CardCode & j.ToString, 8)) & "','" & StrClean(myGrid.DataTable.GetValue("Impression", j)) & "','" & StrClean(CardCode) & "','" &
+                            "Values ( '" & StrClean(code) & "','" & StrClean(code) & "','" & StrClean(myGrid.DataTable.GetValue("Impression", j)) & "','" & StrClean(CardCode) & "','" &
                             StrClean(myGrid.DataTable.GetValue("Rapport standard", j)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport commande", j)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport livraison", j)) & "')"
                         ht.Add(myGrid.DataTable.GetValue("Impression", j), myGrid.DataTable.GetValue("Impression", j))
                     End If

@@ -30,15 +30,16 @@ Module Cases
 
     Public Sub PartnerTemplatesOfOneCustomer()
         Dim db As String = NewCompany("('0', 'Analyse', '3', 'ANA', 'std.rpt', '', '', 'N')")
-        Dim out As String = Run(db, "sql insert into [@MG2S_BBA_IMPRPART] values ('C20', 'C20', 'Analyse', 'C2', 'c2.rpt', '', '')",
+        Dim out As String = Run(db, "sql insert into OCRD values ('AC000001', 'Client A', 'C')",
+            "sql insert into [@MG2S_BBA_IMPRPART] values ('C0000010', 'C0000010', 'Analyse', 'BC000001', 'b.rpt', '', '')",
             "open 134", "show F_1", "sql update [@MG2S_BBA_IMPRTYPE] set U_UsePartReport = 'Y'", "open 134", "show F_2",
-            "set F_2 5 S1", "click F_2 IXVINOR_BBApr", "forms", "set F_2 5 C1", "click F_2 IXVINOR_BBApr", "show frmPIType0",
-            "cell frmPIType0 ZeGrid 0 Impression Analyse", "cell frmPIType0 ZeGrid 0 ""Rapport standard"" c1.rpt", "click frmPIType0 1",
+            "set F_2 5 S1", "click F_2 IXVINOR_BBApr", "forms", "set F_2 5 AC000001", "click F_2 IXVINOR_BBApr", "show frmPIType0",
+            "cell frmPIType0 ZeGrid 0 Impression Analyse", "cell frmPIType0 ZeGrid 0 ""Rapport standard"" a.rpt", "click frmPIType0 1",
             "sql select U_CardCode, U_StdReport from [@MG2S_BBA_IMPRPART] order by U_CardCode")
         Refuse(out.Substring(0, out.IndexOf("F_2")), "Modèles de certificats")
         Expect(out, "IXVINOR_BBApr [Modèles de certificats]", "[status] Le partenaire n'est pas un client ou n'est pas créé..." & vbLf & "F_1 | 134",
-               """Paramètres d'impression du partenaire Client Un"" pane 2", "    0 |  |  |  | " & vbLf & "  @CardCode = C1",
-               "Sauvegarde des paramètres effectuée", "C1 | c1.rpt" & vbLf & "C2 | c2.rpt" & vbLf)
+               """Paramètres d'impression du partenaire Client A"" pane 2", "    0 |  |  |  | " & vbLf & "  @CardCode = AC000001",
+               "Sauvegarde des paramètres effectuée", "AC000001 | a.rpt" & vbLf & "BC000001 | b.rpt" & vbLf)
     End Sub
 
     Public Sub PartnerTemplatesNeedAReportAndNoTwin()
