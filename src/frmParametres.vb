@@ -80,8 +80,8 @@ Module frmParametres
             ' Remembers the chosen file's folder for the next dialog, e.g.
             ' "C:\Rapports\Analyse.rpt" gives "C:\Rapports".
             Objets.GlobalSaveSetting("NORNENIA", "Config", "RepertoireEtat", (fil.FileName.Substring(0, fil.FileName.LastIndexOf("\"))), Nothing)
-            fil.Dispose()
         End If
+        fil.Dispose()
         box.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width) + 5, Screen.PrimaryScreen.WorkingArea.Height - box.Height - 30, 3)
         box.GoAway()
         ' 21 passes of 10 ms keep the UI message loop running for about 210 ms before the box
@@ -176,41 +176,36 @@ Module frmParametres
 
             ' -- Vérification si enregistrement déjà présent
             mtable = SBOcomp.UserTables.Item("MG2S_PARAMIMP")
-            ' AndAlso binds tighter than OrElse, so this reads (record "1" exists AndAlso Remove
-            ' fails) OrElse record "1" is missing. After a successful Remove, the second GetByKey
-            ' finds nothing, so the save removes the record and adds it again.
-            If mtable.GetByKey("1") AndAlso mtable.Remove() <> 0 OrElse Not mtable.GetByKey("1") Then
+            ' An existing record "1" is updated in place, so a save that fails keeps the stored
+            ' parameters; a missing one is added.
+            Dim bExists As Boolean = mtable.GetByKey("1")
 
-                ' Code and Name are always "1", so the table holds a single parameter record.
-                mtable.Code = "1"
-                mtable.Name = "1"
+            ' Code and Name are always "1", so the table holds a single parameter record.
+            mtable.Code = "1"
+            mtable.Name = "1"
 
-                mtable.UserFields.Fields.Item("U_Type1").Value = pform.DataSources.UserDataSources.Item("Type1").ValueEx
-                mtable.UserFields.Fields.Item("U_Cat1").Value = pform.DataSources.UserDataSources.Item("Carac1").ValueEx
-                mtable.UserFields.Fields.Item("U_Std_Type1").Value = pform.DataSources.UserDataSources.Item("Modele1").ValueEx
+            mtable.UserFields.Fields.Item("U_Type1").Value = pform.DataSources.UserDataSources.Item("Type1").ValueEx
+            mtable.UserFields.Fields.Item("U_Cat1").Value = pform.DataSources.UserDataSources.Item("Carac1").ValueEx
+            mtable.UserFields.Fields.Item("U_Std_Type1").Value = pform.DataSources.UserDataSources.Item("Modele1").ValueEx
 
-                mtable.UserFields.Fields.Item("U_Type2").Value = pform.DataSources.UserDataSources.Item("Type2").ValueEx
-                mtable.UserFields.Fields.Item("U_Cat2").Value = pform.DataSources.UserDataSources.Item("Carac2").ValueEx
-                mtable.UserFields.Fields.Item("U_Std_Type2").Value = pform.DataSources.UserDataSources.Item("Modele2").ValueEx
+            mtable.UserFields.Fields.Item("U_Type2").Value = pform.DataSources.UserDataSources.Item("Type2").ValueEx
+            mtable.UserFields.Fields.Item("U_Cat2").Value = pform.DataSources.UserDataSources.Item("Carac2").ValueEx
+            mtable.UserFields.Fields.Item("U_Std_Type2").Value = pform.DataSources.UserDataSources.Item("Modele2").ValueEx
 
-                mtable.UserFields.Fields.Item("U_TypeO").Value = pform.DataSources.UserDataSources.Item("TypeOther").ValueEx
-                mtable.UserFields.Fields.Item("U_CatO").Value = pform.DataSources.UserDataSources.Item("CaracOther").ValueEx
-                mtable.UserFields.Fields.Item("U_Std_TypeO").Value = pform.DataSources.UserDataSources.Item("ModOther").ValueEx
-                ' -- Option autre active ou non
-                mtable.UserFields.Fields.Item("U_TypeO_Act").Value = pform.DataSources.UserDataSources.Item("Other").ValueEx
+            mtable.UserFields.Fields.Item("U_TypeO").Value = pform.DataSources.UserDataSources.Item("TypeOther").ValueEx
+            mtable.UserFields.Fields.Item("U_CatO").Value = pform.DataSources.UserDataSources.Item("CaracOther").ValueEx
+            mtable.UserFields.Fields.Item("U_Std_TypeO").Value = pform.DataSources.UserDataSources.Item("ModOther").ValueEx
+            ' -- Option autre active ou non
+            mtable.UserFields.Fields.Item("U_TypeO_Act").Value = pform.DataSources.UserDataSources.Item("Other").ValueEx
 
 
-                If mtable.Add() <> 0 Then
-                    SBOapp.SetStatusBarMessage("SaveParams : Echec (" & SBOcomp.GetLastErrorDescription & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-                    Exit Sub
-                End If
-            Else
-                SBOapp.SetStatusBarMessage("SaveParams : Echec (impossible d'ouvrir la table)", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            If If(bExists, mtable.Update(), mtable.Add()) <> 0 Then
+                SBOapp.SetStatusBarMessage("SaveParams : Echec (" & SBOcomp.GetLastErrorDescription & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 Exit Sub
             End If
 
-            ' The form closes only after Add succeeds. Every failure exits earlier and leaves the
-            ' form open with its values.
+            ' The form closes only after the record is saved. Every failure exits earlier and
+            ' leaves the form open with its values.
             pform.Close() 'fermeture du formulaire
 
             SBOapp.MessageBox("Sauvegarde des paramètres effectuée", 1, "Ok", "", "")

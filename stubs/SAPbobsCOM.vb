@@ -282,16 +282,23 @@ Namespace SAPbobsCOM
             Return found
         End Function
 
-        Public Function Remove() As Integer
-            Return Comp.Attempt("DELETE FROM [" & Table & "] WHERE Code = @Code", New Dictionary(Of String, Object) From {{"Code", Code}})
+        ''' <summary>Code, Name and the user fields, by column.</summary>
+        Private Function Values() As Dictionary(Of String, Object)
+            Dim result As New Dictionary(Of String, Object) From {{"Code", Code}, {"Name", Name}}
+            For Each column In UserFields.Columns.Where(Function(c) c.StartsWith("U_"))
+                result(column) = UserFields.Fields.Item(column).Value
+            Next
+            Return result
         End Function
 
         Public Function Add() As Integer
-            Dim values As New Dictionary(Of String, Object) From {{"Code", Code}, {"Name", Name}}
-            For Each column In UserFields.Columns.Where(Function(c) c.StartsWith("U_"))
-                values(column) = UserFields.Fields.Item(column).Value
-            Next
-            Return Comp.Attempt("INSERT INTO [" & Table & "] ([" & String.Join("], [", values.Keys) & "]) VALUES (@" & String.Join(", @", values.Keys) & ")", values)
+            Dim row = Values()
+            Return Comp.Attempt("INSERT INTO [" & Table & "] ([" & String.Join("], [", row.Keys) & "]) VALUES (@" & String.Join(", @", row.Keys) & ")", row)
+        End Function
+
+        Public Function Update() As Integer
+            Dim row = Values()
+            Return Comp.Attempt("UPDATE [" & Table & "] SET " & String.Join(", ", row.Keys.Select(Function(c) "[" & c & "] = @" & c)) & " WHERE Code = @Code", row)
         End Function
     End Class
 
