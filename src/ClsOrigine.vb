@@ -150,7 +150,7 @@ Public Class ClsOrigine
 
         Dim dte As Date = Now
 
-        Dim rd As ICrystalReport
+        Dim rd As ICrystalReport = Nothing
         Dim cmp As SAPbobsCOM.Company
         Dim rs As SAPbobsCOM.Recordset
 
@@ -190,12 +190,13 @@ Public Class ClsOrigine
 
             ' An empty result opens no preview.
             If rd.getRowsCount <> 0 Then rd.Preview()
-            rd.Dispose()
 
         Catch ex As Exception
             ' An exception is caught here because an unhandled one on a worker thread would end
             ' the process.
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+        Finally
+            If rd IsNot Nothing Then rd.Dispose()
         End Try
 
     End Sub

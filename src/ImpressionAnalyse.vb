@@ -412,7 +412,8 @@ Public Class ImpressionAnalyse
 
         ' Only when something was created: a hidden form is placed off-screen, and metadata
         ' refresh is turned back on. The client then asks to close all windows, which closes this
-        ' form too. The loop waits for that, with no timeout, blocking this thread.
+        ' form too. The loop waits for that, blocking this thread; when the user answers no, no
+        ' window closes, so the wait ends after two minutes and the form is closed here.
         If NeedAutoRefresh Then
             tmp = SBOforms.Add("frmTemoin", SAPbouiCOM.BoFormTypes.ft_Fixed)
             tmp.Top = 8000
@@ -422,7 +423,8 @@ Public Class ImpressionAnalyse
             End If
             SBOapp.StatusBar.SetText("BusinessOne_BA Impressions : ATTENTION : Merci de patienter et de cliquer sur 'Oui' quand SAP vous demandera la fermeture de toutes les fenêtres... " & recordList(Speed), SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
             SBOapp.MetadataAutoRefresh = True
-            While SBOTools.FormExists("frmTemoin")
+            Dim Limite As Date = Now.AddMinutes(2)
+            While SBOTools.FormExists("frmTemoin") AndAlso Now < Limite
                 Speed += 1
                 ' Cycles the 12 spinner frames. At 250 ms per frame, one cycle lasts 3 s.
                 If Speed > recordList.Length - 1 Then
@@ -431,6 +433,7 @@ Public Class ImpressionAnalyse
                 SBOapp.StatusBar.SetText("BusinessOne_BA Impressions : ATTENTION : Merci de patienter et de cliquer sur 'Oui' quand SAP vous demandera la fermeture de toutes les fenêtres... " & recordList(Speed), SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
                 System.Threading.Thread.Sleep(250)
             End While
+            If SBOTools.FormExists("frmTemoin") Then tmp.Close()
             If Not fSplash Is Nothing Then
                 fSplash.SetInfos("Initialisation de BusinessOne_BA Impressions..." & vbCrLf & "Fin de l'initialisation...")
             End If
@@ -664,7 +667,7 @@ Public Class ImpressionAnalyse
         Dim parPath As String = ""
         Dim NbCharLigne As Integer = 0
         Dim bgrCertif As SAPbobsCOM.Recordset
-        Dim cr As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport
+        Dim cr As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport = Nothing
         Dim strName As String
         Dim Start As System.DateTime = Now
         Try
@@ -713,11 +716,13 @@ Public Class ImpressionAnalyse
                 End Select
             Next
             cr.Preview()
-            cr.Dispose()
         Catch ex As Exception
             ' The stack trace is included because the message is raised from the worker thread,
             ' with no caller to catch it.
             MsgBox(ex.Message & vbCrLf & ex.StackTrace, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Edition du certificat")
+        Finally
+            ' The loaded report is released in Init mode and after an error too.
+            If cr IsNot Nothing Then cr.Dispose()
         End Try
     End Sub
 
