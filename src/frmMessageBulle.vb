@@ -55,9 +55,11 @@ Public Class frmMessageBulle
 
         Dim hLogoMask As Long = GDI32Wrappers.CreateRoundRectRgn(0, 0, Me.Width, Me.Height, 25, 25)
 
-        User32Wrappers.SetWindowRgn(Me.Handle, CType(hLogoMask, IntPtr), True)
-
-        GDI32Wrappers.DeleteObject(CType(hLogoMask, IntPtr))
+        ' Once given to the window, the region belongs to the system; it is deleted here only
+        ' when the window refused it.
+        If User32Wrappers.SetWindowRgn(Me.Handle, CType(hLogoMask, IntPtr), True) = 0 Then
+            GDI32Wrappers.DeleteObject(CType(hLogoMask, IntPtr))
+        End If
 
         Timer1.Enabled = True
         AlreadyLoaded = True
