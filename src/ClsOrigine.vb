@@ -53,7 +53,7 @@ Public Class ClsOrigine
         If pEvent.BeforeAction = False Then
 
             If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then
-                SBOTools.FormSaveSettings("BusinessOne_BA Impressions", pFormUID, True, False)
+                SBOTools.FormSaveSettings(ImpressionAnalyse.AppName, pFormUID, True, False)
             End If
 
             If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
@@ -85,24 +85,22 @@ Public Class ClsOrigine
     Private Shared Sub print(ByVal pDocNum As String, ByVal pLineNum As String, _
                              ByVal pBatchNum As String, ByVal pItemCode As String, ByVal pSpecimen As String)
 
-        Dim MG2SCA As Recordset
-        Dim MG2SSQL As Recordset
+        Dim rsTypes As Recordset
+        Dim rsItem As Recordset
         Dim sql As String
-
-        Dim CAfile As Boolean = True
 
         Dim FichierRpt As String = ""
 
         Try
-            MG2SCA = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            MG2SSQL = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            MG2SCA.DoQuery("Select U_StdReport, U_Caract from [@MG2S_BBA_IMPRTYPE] where U_TYPE='ORI'")
-            While Not MG2SCA.EoF
+            rsTypes = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsItem = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsTypes.DoQuery("Select U_StdReport, U_Caract from [@MG2S_BBA_IMPRTYPE] where U_TYPE='ORI'")
+            While Not rsTypes.EoF
                 ' Starting with "1=0" lets every group be appended with " Or" and match nothing on
                 ' its own.
                 sql = "Select 1 from OITM where itemCode= '" & Objets.StrClean(pItemCode) & "' and ( 1=0 "
 
-                Dim strGroup As String = MG2SCA.Fields.Item(1).Value
+                Dim strGroup As String = rsTypes.Fields.Item(1).Value
                 ' "*" makes the condition true for any item code that exists in OITM.
                 If strGroup = "*" Then
                     sql &= " Or 'Y'='Y' "
@@ -114,12 +112,12 @@ Public Class ClsOrigine
                     Next
                 End If
 
-                MG2SSQL.DoQuery(sql & ")")
-                If Not MG2SSQL.EoF Then
-                    FichierRpt = MG2SCA.Fields.Item(0).Value.ToString
+                rsItem.DoQuery(sql & ")")
+                If Not rsItem.EoF Then
+                    FichierRpt = rsTypes.Fields.Item(0).Value.ToString
                     Exit While
                 End If
-                MG2SCA.MoveNext()
+                rsTypes.MoveNext()
             End While
 
             ' No matching template: the user is told and nothing is printed for this row.
@@ -148,18 +146,13 @@ Public Class ClsOrigine
 
     Private Sub PrintOrigine()
 
-        Dim dte As Date = Now
-
         Dim rd As ICrystalReport = Nothing
         Dim cmp As SAPbobsCOM.Company
-        Dim rs As SAPbobsCOM.Recordset
 
         Try
             cmp = ImpressionAnalyse.SBOcomp
 
             rd = ImpressionAnalyse.CrystalLibTools.loadreport(FichierRpt)
-
-            rs = cmp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             ' The report logs on the same way the company connection does, either trusted or with
             ' the SQL login.
@@ -168,7 +161,6 @@ Public Class ClsOrigine
             Else
                 rd.setLogon(cmp.Server, cmp.CompanyDB, SBOTools.SQLLogin, SBOTools.SQLPassword)
             End If
-            dte = Now
 
             Dim PName As String
             ' Only these five parameter names are filled; any other report parameter is left

@@ -43,10 +43,8 @@ Public Class ImpressionAnalyse
     Private CardCode As String = Nothing
     Private ItemCode As String = Nothing
     Private Init As Boolean = False
-    ''' <summary>
-    ''' Nothing on an Integer is 0, which PrintCertificat treats as "no document".
-    ''' </summary>
-    Private DocEntry As Integer = Nothing
+    ' 0 means no document: PrintCertificat then leaves the DOCENTRY parameter as it is.
+    Private DocEntry As Integer = 0
 
 #End Region
 
@@ -126,22 +124,22 @@ Public Class ImpressionAnalyse
     End Sub
 
     Public Shared Sub CheckInstall()
-        Dim tmp As SAPbouiCOM.Form
+        Dim Temoin As SAPbouiCOM.Form
         ' Status bar spinner frames for the wait loop below.
-        Dim recordList(11) As String
-        recordList(0) = "[|  ]"
-        recordList(1) = "[/  ]"
-        recordList(2) = "[-  ]"
-        recordList(3) = "[\  ]"
-        recordList(4) = "[ | ]"
-        recordList(5) = "[ / ]"
-        recordList(6) = "[ - ]"
-        recordList(7) = "[ \ ]"
-        recordList(8) = "[  |]"
-        recordList(9) = "[  /]"
-        recordList(10) = "[  -]"
-        recordList(11) = "[  \]"
-        Dim Speed As Integer = 0
+        Dim Spinner(11) As String
+        Spinner(0) = "[|  ]"
+        Spinner(1) = "[/  ]"
+        Spinner(2) = "[-  ]"
+        Spinner(3) = "[\  ]"
+        Spinner(4) = "[ | ]"
+        Spinner(5) = "[ / ]"
+        Spinner(6) = "[ - ]"
+        Spinner(7) = "[ \ ]"
+        Spinner(8) = "[  |]"
+        Spinner(9) = "[  /]"
+        Spinner(10) = "[  -]"
+        Spinner(11) = "[  \]"
+        Dim SpinnerFrame As Integer = 0
         Dim NeedAutoRefresh As Boolean = False
 
         ' Kept off while tables and fields are added, so the client is refreshed once at the end
@@ -415,25 +413,25 @@ Public Class ImpressionAnalyse
         ' form too. The loop waits for that, blocking this thread; when the user answers no, no
         ' window closes, so the wait ends after two minutes and the form is closed here.
         If NeedAutoRefresh Then
-            tmp = SBOforms.Add("frmTemoin", SAPbouiCOM.BoFormTypes.ft_Fixed)
-            tmp.Top = 8000
-            tmp.Left = 8000
+            Temoin = SBOforms.Add("frmTemoin", SAPbouiCOM.BoFormTypes.ft_Fixed)
+            Temoin.Top = 8000
+            Temoin.Left = 8000
             If Not fSplash Is Nothing Then
                 fSplash.SetInfos("Initialisation de BusinessOne_BA Impressions..." & vbCrLf & "Attente de la notification de SBO...")
             End If
-            SBOapp.StatusBar.SetText("BusinessOne_BA Impressions : ATTENTION : Merci de patienter et de cliquer sur 'Oui' quand SAP vous demandera la fermeture de toutes les fenêtres... " & recordList(Speed), SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
+            SBOapp.StatusBar.SetText("BusinessOne_BA Impressions : ATTENTION : Merci de patienter et de cliquer sur 'Oui' quand SAP vous demandera la fermeture de toutes les fenêtres... " & Spinner(SpinnerFrame), SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
             SBOapp.MetadataAutoRefresh = True
             Dim Limite As Date = Now.AddMinutes(2)
             While SBOTools.FormExists("frmTemoin") AndAlso Now < Limite
-                Speed += 1
+                SpinnerFrame += 1
                 ' Cycles the 12 spinner frames. At 250 ms per frame, one cycle lasts 3 s.
-                If Speed > recordList.Length - 1 Then
-                    Speed = 0
+                If SpinnerFrame > Spinner.Length - 1 Then
+                    SpinnerFrame = 0
                 End If
-                SBOapp.StatusBar.SetText("BusinessOne_BA Impressions : ATTENTION : Merci de patienter et de cliquer sur 'Oui' quand SAP vous demandera la fermeture de toutes les fenêtres... " & recordList(Speed), SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
+                SBOapp.StatusBar.SetText("BusinessOne_BA Impressions : ATTENTION : Merci de patienter et de cliquer sur 'Oui' quand SAP vous demandera la fermeture de toutes les fenêtres... " & Spinner(SpinnerFrame), SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
                 System.Threading.Thread.Sleep(250)
             End While
-            If SBOTools.FormExists("frmTemoin") Then tmp.Close()
+            If SBOTools.FormExists("frmTemoin") Then Temoin.Close()
             If Not fSplash Is Nothing Then
                 fSplash.SetInfos("Initialisation de BusinessOne_BA Impressions..." & vbCrLf & "Fin de l'initialisation...")
             End If
@@ -453,21 +451,21 @@ Public Class ImpressionAnalyse
     ''' </summary>
     Public Sub InitMenu()
 
-        Dim Cpt As Boolean = False
+        Dim ToAdd As Boolean = False
         Dim oXml As String = "<Application>"
         'BusinessOne_BA Impressions
         oXml &= "<Menus><action type=""add"">"
         If Not SBOapp.Menus.Exists("MG2S_BBA_Definition") Then
             oXml &= "  <Menu Checked=""0"" Enabled=""1"" FatherUID=""43525"" String=""Bulletins d'Analyses"" Type=""2"" UniqueID=""MG2S_BBA_Definition""></Menu>"
-            Cpt = True
+            ToAdd = True
         End If
         If Not SBOapp.Menus.Exists("MG2S_BBA_PARAMIMP") Then
-            Cpt = True
+            ToAdd = True
             oXml &= "    <Menu Checked=""0"" Enabled=""1"" FatherUID=""MG2S_BBA_Definition"" String=""Paramètres d'impressions"" Type=""1"" UniqueID=""MG2S_BBA_PARAMIMP""></Menu>"
         End If
         oXml &= "</action></Menus>"
         oXml &= "</Application>"
-        If Cpt Then
+        If ToAdd Then
             SBOapp.LoadBatchActions(oXml)
         End If
 
@@ -493,7 +491,7 @@ Public Class ImpressionAnalyse
     Private Shared Function GetRPTParams(ByVal pCardCode As String, ByVal pItemCode As String, ByVal pType As String) As Hashtable
         Try
             Dim strSQL As String
-            Dim cpt As Boolean
+            Dim FirstGroup As Boolean
             Dim lstCaract As String
             Dim bgrProduit As SAPbobsCOM.Recordset, bgrImpression As SAPbobsCOM.Recordset
             Dim Caract As Integer
@@ -501,7 +499,7 @@ Public Class ImpressionAnalyse
             bgrProduit = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             bgrImpression = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            cpt = True
+            FirstGroup = True
             ' The @CardCode placeholder is replaced with the customer code, with its quotes
             ' doubled. The view returns one STD row per ANA type, plus RDR and DLN rows only where
             ' a report path exists. A customer row in IMPRPART overrides the type's path only when
@@ -515,14 +513,14 @@ Public Class ImpressionAnalyse
                 ' ORed together. Example: "3,12" gives " and ( QryGroup3='Y' or QryGroup12='Y' )".
                 ' Entries that are not integers are skipped.
                 If lstCaract <> "*" Then
-                    ' cpt is shared across rows, so it is reset before each list is turned into
+                    ' FirstGroup is shared across rows, so it is reset before each list is turned into
                     ' SQL.
-                    cpt = True
+                    FirstGroup = True
                     For i = 0 To lstCaract.Split(","c).Length - 1
                         If Integer.TryParse(lstCaract.Split(","c)(i), Caract) Then
-                            If cpt Then
+                            If FirstGroup Then
                                 strSQL &= " and ( "
-                                cpt = False
+                                FirstGroup = False
                             Else
                                 strSQL &= " or "
                             End If
@@ -531,7 +529,7 @@ Public Class ImpressionAnalyse
                     Next
                     ' When no entry parsed, including an empty Caract, "1=2" makes this type match
                     ' no item.
-                    If cpt Then
+                    If FirstGroup Then
                         strSQL &= " and 1=2"
                     Else
                         strSQL &= " )"
@@ -562,14 +560,8 @@ Public Class ImpressionAnalyse
     Public Shared Sub PrintDocCertif(ByVal DocType As Integer, ByVal DocEntry As String, ByVal pCardCode As String)
         Try
             Dim rs As SAPbobsCOM.Recordset
-            Dim rsPrd As SAPbobsCOM.Recordset
-            Dim rsType As SAPbobsCOM.Recordset
-            Dim cpt As Boolean
             rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rsPrd = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rsType = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            cpt = True
             'Lot
             rs.DoQuery("SELECT BatchNum,ItemCode FROM IBT1_Link WHERE " & IIf(DocType = 17, "Direction=2 ", "Direction<>2 ") & "and BaseType=" & DocType.ToString & " AND BaseEntry=" & CInt(DocEntry).ToString & " group by BatchNum,ItemCode having Sum(Quantity)>0 ")
             If rs.EoF Then
@@ -624,13 +616,9 @@ Public Class ImpressionAnalyse
     ''' </summary>
     Public Shared Sub PrintStdCertif(ByVal pBatchNum As String, ByVal pCardCode As String, ByVal pItemCode As String, Optional ByVal pIgnoreError As Boolean = False)
         Dim rpt As String
-        Dim rs As SAPbobsCOM.Recordset, rsCertif As SAPbobsCOM.Recordset
         Dim cert As ImpressionAnalyse
         Dim draw As System.Threading.Thread
-        Dim type As String = ""
         Try
-            rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rsCertif = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim params As System.Collections.Hashtable
             params = GetRPTParams(pCardCode, pItemCode, "STD")
             If params Is Nothing Then
@@ -639,7 +627,6 @@ Public Class ImpressionAnalyse
                 End If
                 Exit Sub
             Else
-                type = params.Item("TYPE")
                 rpt = params.Item("RPT")
             End If
 
@@ -664,12 +651,10 @@ Public Class ImpressionAnalyse
     ''' then returns before any parameter or preview.
     ''' </summary>
     Public Sub PrintCertificat()
-        Dim parPath As String = ""
         Dim NbCharLigne As Integer = 0
         Dim bgrCertif As SAPbobsCOM.Recordset
         Dim cr As MG2S_CrystalInterface.ICrystalDefinition.ICrystalReport = Nothing
         Dim strName As String
-        Dim Start As System.DateTime = Now
         Try
 
             bgrCertif = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -680,7 +665,6 @@ Public Class ImpressionAnalyse
                 NbCharLigne = bgrCertif.Fields.Item("U_NbCarItems").Value
             End If
 
-            Start = Now
             If Init = True Then
                 ' Init mode replaces the report path with Init.rpt.
                 FichierRpt = AppPath & "\Init.rpt"
@@ -697,7 +681,6 @@ Public Class ImpressionAnalyse
             If Init = True Then
                 Exit Sub
             End If
-            Start = Now
             ' Parameter names are matched case-insensitively. Parameters not listed here, and
             ' those whose value is Nothing or a DocEntry of 0, keep whatever the report holds.
             For Each strName In cr.Params

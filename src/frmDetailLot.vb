@@ -62,20 +62,20 @@ Module frmDetailLot
         Dim rsprt As Recordset
 
         Dim ItemCode As String
-        Dim DocNum As String
+        Dim BatchNum As String
 
         Try
 
             Dim sql As String
-            Dim Rpt As String
-            Dim cfl2 As Boolean
-            Dim sqlValue As Integer
+            Dim lstCaract As String
+            Dim FirstGroup As Boolean
+            Dim Caract As Integer
 
             rs = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rsprt = ImpressionAnalyse.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             ItemCode = ImpressionAnalyse.SBOforms.Item(pFormUID).Items.Item("40").Specific.Value
-            DocNum = ImpressionAnalyse.SBOforms.Item(pFormUID).Items.Item("62").Specific.Value
+            BatchNum = ImpressionAnalyse.SBOforms.Item(pFormUID).Items.Item("62").Specific.Value
 
 
             ' A UNION takes its column names from the first SELECT, so "Type='STD'" keeps only the
@@ -111,23 +111,23 @@ Module frmDetailLot
 
                 sql = "Select 1 From OITM where ITEMCODE='" & Objets.StrClean(ItemCode) & "' "
 
-                Rpt = rs.Fields.Item(0).Value
-                cfl2 = True
+                lstCaract = rs.Fields.Item(0).Value
+                FirstGroup = True
                 ' Only entries that parse as integers are used, and the others are skipped.
                 ' Example: "3,x,12" gives " and ( QryGroup3='Y' or QryGroup12='Y' )".
-                For i As Integer = 0 To Rpt.Split(",").Length - 1
-                    If Integer.TryParse(Rpt.Split(",")(i), sqlValue) Then
-                        If cfl2 Then
+                For i As Integer = 0 To lstCaract.Split(",").Length - 1
+                    If Integer.TryParse(lstCaract.Split(",")(i), Caract) Then
+                        If FirstGroup Then
                             sql &= " and ( "
-                            cfl2 = False
+                            FirstGroup = False
                         Else
                             sql &= " or "
                         End If
-                        sql = sql & " QryGroup" & sqlValue.ToString & "='Y' "
+                        sql = sql & " QryGroup" & Caract.ToString & "='Y' "
                     End If
                 Next
                 ' With no numeric entry, "1=2" makes this type match nothing.
-                If cfl2 Then
+                If FirstGroup Then
                     sql &= " and 1=2"
                 Else
                     sql &= " )"
@@ -141,7 +141,7 @@ Module frmDetailLot
             End While
 
             ' No type matched: the standard certificate is printed without asking.
-            ImpressionAnalyse.PrintStdCertif(DocNum, "", ItemCode, False)
+            ImpressionAnalyse.PrintStdCertif(BatchNum, "", ItemCode, False)
             Exit Sub
 
 
@@ -149,10 +149,10 @@ Report:
             ' Button 2 is "Non" and prints the standard certificate; "Oui" opens the partner
             ' template choice.
             If ImpressionAnalyse.SBOapp.MessageBox("Souhaitez vous utiliser un modèle spécifique partenaire ?", 1, "Oui", "Non") = 2 Then
-                ImpressionAnalyse.PrintStdCertif(DocNum, "", ItemCode, False)
+                ImpressionAnalyse.PrintStdCertif(BatchNum, "", ItemCode, False)
                 Exit Sub
             Else
-                frmParamImprType.Load(Nothing, ItemCode, DocNum)
+                frmParamImprType.Load(Nothing, ItemCode, BatchNum)
             End If
 
         Catch ex As Exception
