@@ -15,7 +15,7 @@ Public Class User32Wrappers
     ''' Extended window styles, with the values the Win32 headers define.
     ''' </summary>
     <Flags()> Public Enum WS_EX As Integer
-        TransParent = &H20
+        Transparent = &H20
         Layered = &H80000
     End Enum
 

@@ -12,7 +12,6 @@ Public Class frmMessageBulle
     ''' Current alpha, 0 to 255, matching what SetOpacite last applied.
     ''' </summary>
     Dim iOpac As Integer = 230
-    Dim Sens As Integer = 3
 
 
     Private DoMove As Boolean = False
@@ -34,7 +33,7 @@ Public Class frmMessageBulle
         Dim iStyle As Integer = User32Wrappers.GetWindowLong(Me.Handle, User32Wrappers.GWL.ExStyle)
         ' ORing keeps the form's existing extended styles. Layered is needed for the alpha call
         ' below, and Transparent lets mouse clicks pass through.
-        iStyle = iStyle Or CInt(User32Wrappers.WS_EX.TransParent Or User32Wrappers.WS_EX.Layered)
+        iStyle = iStyle Or CInt(User32Wrappers.WS_EX.Transparent Or User32Wrappers.WS_EX.Layered)
         User32Wrappers.SetWindowLong(Me.Handle, User32Wrappers.GWL.ExStyle, CType(iStyle, User32Wrappers.WS_EX))
         ' pVal must stay within 0 to 255 for the Byte conversion.
         User32Wrappers.SetLayeredWindowAttributes(Me.Handle, 0, CType(pVal, Byte), User32Wrappers.LWA.Alpha)
@@ -53,12 +52,12 @@ Public Class frmMessageBulle
         SetOpacite(Me.OpaciteNominale)
         Me.TopMost = True
 
-        Dim hLogoMask As Long = GDI32Wrappers.CreateRoundRectRgn(0, 0, Me.Width, Me.Height, 25, 25)
+        Dim hLogoMask As IntPtr = GDI32Wrappers.CreateRoundRectRgn(0, 0, Me.Width, Me.Height, 25, 25)
 
         ' Once given to the window, the region belongs to the system; it is deleted here only
         ' when the window refused it.
-        If User32Wrappers.SetWindowRgn(Me.Handle, CType(hLogoMask, IntPtr), True) = 0 Then
-            GDI32Wrappers.DeleteObject(CType(hLogoMask, IntPtr))
+        If User32Wrappers.SetWindowRgn(Me.Handle, hLogoMask, True) = 0 Then
+            GDI32Wrappers.DeleteObject(hLogoMask)
         End If
 
         Timer1.Enabled = True

@@ -19,7 +19,7 @@ Partial Public Class frmParamImprType
         Dim FormUID As String
 
         Dim myXML As New XmlDocument
-        Dim NomCli AS String
+        Dim NomCli As String
         Dim frmStd As Form
         Dim oRs As SAPbobsCOM.Recordset
 
@@ -44,7 +44,7 @@ Partial Public Class frmParamImprType
 
             ' Overwrites the form uid in the .srf so LoadBatchActions creates the form under
             ' FormUID, which the next line looks up.
-            myXML.SelectSingleNode("/Application/forms/action/form/@uid").Value = formUID
+            myXML.SelectSingleNode("/Application/forms/action/form/@uid").Value = FormUID
             SBOapp.LoadBatchActions(myXML.InnerXml)
             frmStd = SBOforms.Item(FormUID)
             ' Typing a card code does not switch the form into update mode.
@@ -98,7 +98,7 @@ Partial Public Class frmParamImprType
             frmBulle.Top = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmBulle.Height - 30
             frmBulle.Left = CInt((System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width - frmBulle.Width) / 2 - 200)
             frmBulle.SetInfos("Veuillez sélectionner un modèle d'édition")
-            frmBulle.BackGround_Move(CInt((System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width - frmBulle.Width) / 2), System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmBulle.Height - 30, 3)
+            frmBulle.BackGround_Move(CInt((System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width - frmBulle.Width) / 2), System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmBulle.Height - 30, frmMessageBulle.DefaultSpeed)
             frmBulle.GoUp()
             frmBulle.TopMost = True
             frmBulle.Show()
@@ -125,7 +125,7 @@ Partial Public Class frmParamImprType
             SBOforms.Item(SearchForm).Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
             dlgModele.Dispose()
 
-            frmBulle.BackGround_Move(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width + 5, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmBulle.Height - 30, 3)
+            frmBulle.BackGround_Move(System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width + 5, System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - frmBulle.Height - 30, frmMessageBulle.DefaultSpeed)
             frmBulle.GoAway()
             ' About 21 rounds of 10 ms give the slide-out animation time to run before the balloon
             ' closes.
@@ -233,7 +233,7 @@ Partial Public Class frmParamImprType
                         End While
                         htCodes.Add(code, Nothing)
                         CommandPart = CommandPart & vbCrLf & "Insert into [@MG2S_BBA_IMPRPART] (Code,Name , U_Type ,U_CardCode,  U_StdReport, U_RDRReport , U_DLNReport) " &
-                            "Values ( '" & StrClean(code) & "','" & StrClean(code) & "','" & StrClean(myGrid.DataTable.GetValue("Impression", j)) & "','" & StrClean(CardCode) & "','" &
+                            "Values ( '" & StrClean(code) & "','" & StrClean(code) & "','" & StrClean(myGrid.DataTable.GetValue("Impression", j)) & "','" & StrClean(cardCode) & "','" &
                             StrClean(myGrid.DataTable.GetValue("Rapport standard", j)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport commande", j)) & "','" & StrClean(myGrid.DataTable.GetValue("Rapport livraison", j)) & "')"
                         ht.Add(myGrid.DataTable.GetValue("Impression", j), myGrid.DataTable.GetValue("Impression", j))
                     End If
@@ -241,7 +241,7 @@ Partial Public Class frmParamImprType
                 If CommandPart <> "" Then
                     oRs2 = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
                     ' Only this partner's rows are replaced; other partners keep theirs.
-                    oRs2.DoQuery("delete from [@MG2S_BBA_IMPRPART] where U_CardCode='" & StrClean(CardCode) & "'")
+                    oRs2.DoQuery("delete from [@MG2S_BBA_IMPRPART] where U_CardCode='" & StrClean(cardCode) & "'")
                     oRs2.DoQuery(CommandPart)
                     SBOapp.SetStatusBarMessage("Sauvegarde des paramètres effectuée", SAPbouiCOM.BoMessageTime.bmt_Short, False)
                     SaveParams = True

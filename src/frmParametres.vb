@@ -62,7 +62,7 @@ Module frmParametres
         ' next line.
         box.Left = ((Screen.PrimaryScreen.WorkingArea.Width) / 2 - box.Width / 2) - 200
         box.SetInfos("Veuillez sélectionner un modèle d'édition")
-        box.BackGround_Move(((Screen.PrimaryScreen.WorkingArea.Width) / 2 - box.Width / 2), Screen.PrimaryScreen.WorkingArea.Height - box.Height - 30, 3)
+        box.BackGround_Move(((Screen.PrimaryScreen.WorkingArea.Width) / 2 - box.Width / 2), Screen.PrimaryScreen.WorkingArea.Height - box.Height - 30, frmMessageBulle.DefaultSpeed)
         box.GoUp()
         box.TopMost = True
         box.Show()
@@ -82,7 +82,7 @@ Module frmParametres
             Objets.GlobalSaveSetting("NORNENIA", "Config", "RepertoireEtat", (fil.FileName.Substring(0, fil.FileName.LastIndexOf("\"))), Nothing)
         End If
         fil.Dispose()
-        box.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width) + 5, Screen.PrimaryScreen.WorkingArea.Height - box.Height - 30, 3)
+        box.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width) + 5, Screen.PrimaryScreen.WorkingArea.Height - box.Height - 30, frmMessageBulle.DefaultSpeed)
         box.GoAway()
         ' 21 passes of 10 ms keep the UI message loop running for about 210 ms before the box
         ' closes.
