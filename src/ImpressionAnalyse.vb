@@ -513,8 +513,8 @@ Public Class ImpressionAnalyse
                 ' ORed together. Example: "3,12" gives " and ( QryGroup3='Y' or QryGroup12='Y' )".
                 ' Entries that are not integers are skipped.
                 If lstCaract <> "*" Then
-                    ' FirstGroup is shared across rows, so it is reset before each list is turned into
-                    ' SQL.
+                    ' FirstGroup is shared across rows, so it is reset before each list is turned
+                    ' into SQL.
                     FirstGroup = True
                     For i = 0 To lstCaract.Split(","c).Length - 1
                         If Integer.TryParse(lstCaract.Split(","c)(i), Caract) Then
